@@ -49,7 +49,7 @@ Namespace Microsoft.Office.Interop.Word
 
     Public Class Document
         Public ReadOnly Property Application As Application
-        Public ReadOnly Property Name As String
+        Friend ReadOnly Property Name As String
         Public Property Saved As Boolean
 
         Friend Sub New(Word As Application, Name As String)
