@@ -30,7 +30,7 @@ Public Class COC
             SWord = Nothing
             Return ""
         End If
-        SWord.Visible = WordVisible
+        If WordVisible Then SWord.Visible = True
         ' The type is the text after the last dot. A name without a dot yields the whole name.
         Dim DocNameType As String = UCase(Mid(DocName, InStrRev(DocName, ".") + 1))
 
@@ -42,6 +42,7 @@ Public Class COC
                 SWord.Documents.Open(DocName)
             End If
         Catch ex As Exception
+            If WordStart Then SWord.Quit()
             Return "100-5 " & ex.Message & " (" & DocName & ")"
         End Try
         Try
@@ -57,7 +58,7 @@ Public Class COC
             Dim PrtName As String
             PrtName = SWord.ActivePrinter
             If VarSplit(0) <> "STD" Then SWord.ActivePrinter = VarSplit(0)
-            SWord.ActiveDocument.PrintOut(True)
+            SWord.ActiveDocument.PrintOut(Not WordStart)
             SWord.ActivePrinter = PrtName
             If UBound(VarSplit) > 0 Then
                 ' Any prefix of CLOSE triggers closing, e.g. "STD,C". An empty part after a
@@ -107,7 +108,10 @@ Public Class COC
             ElseIf SaveNameType = "DOC" Then
                 SWord.ActiveDocument.SaveAs(SaveName, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatDocument)
             ElseIf SaveNameType = "DOCX" Then
+                SWord.ActiveDocument.SaveAs(SaveName, Microsoft.Office.Interop.Word.WdSaveFormat.wdFormatXMLDocument)
             Else
+                SWord.ActiveDocument.Close()
+                If WordStart Then SWord.Quit()
                 Return "100-5 Not supported format  (" & Mid(SaveName, InStrRev(SaveName, ".") + 1) & ")"
             End If
             ' Marked as saved so that Close does not prompt about unsaved changes.
@@ -118,6 +122,7 @@ Public Class COC
             End If
             SWord = Nothing
         Catch ex As Exception
+            If WordStart Then SWord.Quit()
             Return "100-5 " & ex.Message & " (" & Name & ")"
         End Try
         Return ""
@@ -142,7 +147,7 @@ Public Class COC
             Dim PrtName As String
             PrtName = SWord.ActivePrinter
             If VarSplit(0) <> "STD" Then SWord.ActivePrinter = VarSplit(0)
-            SWord.ActiveDocument.PrintOut(True)
+            SWord.ActiveDocument.PrintOut(Not WordStart)
             SWord.ActivePrinter = PrtName
             If UBound(VarSplit) > 0 Then
                 If "CLOSE".StartsWith(VarSplit(1)) Then
@@ -158,6 +163,7 @@ Public Class COC
             If WordStart Then SWord.Quit()
             SWord = Nothing
         Catch ex As Exception
+            If WordStart Then SWord.Quit()
             Return "100-8 Error at WORD-Call: " & ex.Message
         End Try
         Return ""

@@ -1,11 +1,13 @@
 ' Stand-in for Microsoft Word, a host program that can't be had here (there is no COM). It holds
 ' only the members that ZENLATO.COC calls. Printing writes "<ActivePrinter>: <document name>" to
-' standard output; SaveAs cannot convert, so it writes a one-line file naming the format, the
+' standard output; a background job does so only once it has spooled, and not at all when Word is
+' quit before that. SaveAs cannot convert, so it writes a one-line file naming the format, the
 ' encoding where one is given, and the document.
 Namespace Microsoft.Office.Interop.Word
     <System.Runtime.InteropServices.ProgId("Word.Application")>
     Public Class Application
         Public Property Visible As Boolean
+        Friend Property HasQuit As Boolean
         Public Property ActivePrinter As String = "Default Printer"
         Public Property ActiveDocument As Document
         Public ReadOnly Property ActiveWindow As New Window
@@ -20,6 +22,7 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
 
         Public Sub Quit()
+            HasQuit = True
             ActiveDocument = Nothing
         End Sub
     End Class
@@ -58,7 +61,12 @@ Namespace Microsoft.Office.Interop.Word
         End Sub
 
         Public Sub PrintOut(Background As Boolean)
-            Console.WriteLine(Application.ActivePrinter & ": " & Name)
+            Dim Line As String = Application.ActivePrinter & ": " & Name
+            If Not Background Then
+                Console.WriteLine(Line)
+            Else
+                Threading.Tasks.Task.Delay(500).ContinueWith(Sub(Spooled) If Not Application.HasQuit Then Console.WriteLine(Line))
+            End If
         End Sub
 
         Public Sub SaveAs(FileName As String, FileFormat As WdSaveFormat, Optional Encoding As Object = Nothing)
@@ -87,6 +95,7 @@ Namespace Microsoft.Office.Interop.Word
     Public Enum WdSaveFormat
         wdFormatDocument = 0
         wdFormatRTF = 6
+        wdFormatXMLDocument = 12
         wdFormatFilteredHTML = 10
         wdFormatPDF = 17
         wdFormatXPS = 18

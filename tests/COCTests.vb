@@ -68,16 +68,16 @@ Public Class COCTests
     <InlineData("out.rtf", "wdFormatRTF in.docx")>
     <InlineData("out.xps", "wdFormatXPS in.docx")>
     <InlineData("out.doc", "wdFormatDocument in.docx")>
+    <InlineData("out.docx", "wdFormatXMLDocument in.docx")>
     Public Sub ConvDocxChoosesTheFormatByExtension(SaveName As String, Saved As String)
         Assert.Equal("", Coc.ConvDocx(Folder & "in.docx", Folder & SaveName))
         Assert.Equal(Saved, IO.File.ReadAllText(Folder & SaveName).Trim())
     End Sub
 
     <Fact>
-    Public Sub ConvDocxSavesNothingForDocxOrAnUnsupportedFormat()
-        Assert.Equal("", Coc.ConvDocx(Folder & "in.docx", Folder & "out.docx"))
+    Public Sub ConvDocxSavesNothingForAnUnsupportedFormat()
         Assert.Equal("100-5 Not supported format  (txt)", Coc.ConvDocx(Folder & "in.docx", Folder & "out.txt"))
-        Assert.False(IO.File.Exists(Folder & "out.docx") OrElse IO.File.Exists(Folder & "out.txt"))
+        Assert.False(IO.File.Exists(Folder & "out.txt"))
     End Sub
 
     <Fact>
