@@ -95,8 +95,8 @@ Namespace Microsoft.Office.Interop.Word
     Public Enum WdSaveFormat
         wdFormatDocument = 0
         wdFormatRTF = 6
-        wdFormatXMLDocument = 12
         wdFormatFilteredHTML = 10
+        wdFormatXMLDocument = 12
         wdFormatPDF = 17
         wdFormatXPS = 18
     End Enum
