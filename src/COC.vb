@@ -192,7 +192,7 @@ Public Class COC
         End Try
     End Function
     Public Function SendMail(rcp As String, subj As String, ToSend As Boolean, MailCC As String, MailBcc As String, MailAttachment As String, ReadReceiptRequested As Boolean, DocumentFolder As String, ByRef Data As String) As String
-        Dim OutMsg As Microsoft.Office.Interop.Outlook.MAPIFolder
+        Dim DraftsFolder As Microsoft.Office.Interop.Outlook.MAPIFolder
         Dim olNs As Microsoft.Office.Interop.Outlook.NameSpace
         Dim LPos As Integer
         Dim i As Short
@@ -206,7 +206,7 @@ Public Class COC
         End If
         Try
             olNs = MMOutlook.GetNamespace("MAPI")
-            OutMsg = olNs.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDrafts)
+            DraftsFolder = olNs.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderDrafts)
             Dim mailItem As Microsoft.Office.Interop.Outlook.MailItem
             mailItem = MMOutlook.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olMailItem)
             RcpArr = Split(rcp, ";")
