@@ -238,51 +238,51 @@ Public Class COC
                     If LPos = 0 Then Exit Do
                     ' Only the text from "<img " to the next ">" is searched. A src that is
                     ' missing or single-quoted yields an empty path, so that tag stays unchanged.
-                    Dim iresrc As String = GetAttrVal(Mid(Data, LPos, InStr(LPos, Data, ">") - LPos + 1), "src")
+                    Dim ImgSrc As String = GetAttrVal(Mid(Data, LPos, InStr(LPos, Data, ">") - LPos + 1), "src")
                     ' Only the %20 escape is decoded, so file names containing spaces can still be
                     ' found.
-                    iresrc = iresrc.Replace("%20", " ")
+                    ImgSrc = ImgSrc.Replace("%20", " ")
                     Try
                         ' Web images stay as links and are not embedded.
-                        If UCase(iresrc).StartsWith("HTTP") Then
-                            iresrc = ""
+                        If UCase(ImgSrc).StartsWith("HTTP") Then
+                            ImgSrc = ""
                         Else
                             ' DocumentFolder is joined by plain concatenation, so it must end with
                             ' a separator. Otherwise the path is tried exactly as written.
-                            If My.Computer.FileSystem.FileExists(DocumentFolder & iresrc) Then
-                                iresrc = DocumentFolder & iresrc
-                            ElseIf My.Computer.FileSystem.FileExists(iresrc) Then
+                            If My.Computer.FileSystem.FileExists(DocumentFolder & ImgSrc) Then
+                                ImgSrc = DocumentFolder & ImgSrc
+                            ElseIf My.Computer.FileSystem.FileExists(ImgSrc) Then
                             Else
-                                iresrc = ""
+                                ImgSrc = ""
                             End If
                         End If
-                        If iresrc <> "" Then
+                        If ImgSrc <> "" Then
                             Dim attmt As Microsoft.Office.Interop.Outlook.Attachment
                             Dim PA As Microsoft.Office.Interop.Outlook.PropertyAccessor
-                            attmt = mailItem.Attachments.Add(iresrc)
+                            attmt = mailItem.Attachments.Add(ImgSrc)
                             PA = attmt.PropertyAccessor
                             ' The id is the text after the last "/" in the path, e.g.
                             ' "img/logo.png" gives "logo.png". A path with only backslashes keeps
                             ' the whole path as its id.
-                            PA.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x3712001f", Mid(iresrc, InStrRev(iresrc, "/") + 1))
+                            PA.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x3712001f", Mid(ImgSrc, InStrRev(ImgSrc, "/") + 1))
                             ' Extensions are matched as an upper-cased suffix. Any other extension
                             ' gets no MIME type.
-                            If UCase(iresrc).EndsWith("JPEG") OrElse UCase(iresrc).EndsWith("JPG") Then
+                            If UCase(ImgSrc).EndsWith("JPEG") OrElse UCase(ImgSrc).EndsWith("JPG") Then
                                 PA.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x370E001E", "image/jpeg")
-                            ElseIf UCase(iresrc).EndsWith("PNG") Then
+                            ElseIf UCase(ImgSrc).EndsWith("PNG") Then
                                 PA.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x370E001E", "image/png")
-                            ElseIf UCase(iresrc).EndsWith("BMP") Then
+                            ElseIf UCase(ImgSrc).EndsWith("BMP") Then
                                 PA.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x370E001E", "image/bmp")
-                            ElseIf UCase(iresrc).EndsWith("GIF") Then
+                            ElseIf UCase(ImgSrc).EndsWith("GIF") Then
                                 PA.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x370E001E", "image/gif")
-                            ElseIf UCase(iresrc).EndsWith("TIFF") Then
+                            ElseIf UCase(ImgSrc).EndsWith("TIFF") Then
                                 PA.SetProperty("http://schemas.microsoft.com/mapi/proptag/0x370E001E", "image/tiff")
                             End If
                             PA = mailItem.PropertyAccessor
                             PA.SetProperty("http://schemas.microsoft.com/mapi/id/{00062008-0000-0000-C000-000000000046}/8514000B", True)
                             ' The cid: value must be the same text set as the attachment's content
                             ' id above, so that the HTML reference points at this attachment.
-                            SetAttrVal(Data, LPos, "src", "cid:" & Mid(iresrc, InStrRev(iresrc, "/") + 1))
+                            SetAttrVal(Data, LPos, "src", "cid:" & Mid(ImgSrc, InStrRev(ImgSrc, "/") + 1))
                         End If
                     Catch ex As Exception
 
