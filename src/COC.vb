@@ -74,9 +74,6 @@ Public Class COC
             End If
         End If
 
-        Try
-        Catch ex As Exception
-        End Try
         Return ""
     End Function
     Public Function ConvDocx(ByRef Name As String, ByRef SaveName As String) As String
