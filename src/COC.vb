@@ -317,12 +317,12 @@ Public Class COC
         End If
     End Function
 
-    Private Sub SetAttrVal(ByRef chstr As String, pt As Integer, AttName As String, AttValue As String)
-        Dim AttpPos As Integer = InStr(pt, chstr, " " & AttName & "=""")
-        If AttpPos = 0 Then Exit Sub
-        AttpPos = AttpPos + (" " & AttName & "=""").Length
-        ' The value between the quotes is replaced in the first src at or after pt. The text
+    Private Sub SetAttrVal(ByRef Html As String, StartPos As Integer, AttName As String, AttValue As String)
+        Dim AttPos As Integer = InStr(StartPos, Html, " " & AttName & "=""")
+        If AttPos = 0 Then Exit Sub
+        AttPos = AttPos + (" " & AttName & "=""").Length
+        ' The value between the quotes is replaced in the first src at or after StartPos. The text
         ' before and after it is kept.
-        chstr = Left(chstr, AttpPos - 1) & AttValue & Mid(chstr, InStr(AttpPos + 1, chstr, """"))
+        Html = Left(Html, AttPos - 1) & AttValue & Mid(Html, InStr(AttPos + 1, Html, """"))
     End Sub
 End Class
